@@ -38,10 +38,12 @@ Public Class cServicioZALTANO
     Public Function CreateSOAPWebRequest(ByVal metodo As String) As HttpWebRequest
         'Making Web Request
         Dim Req As HttpWebRequest
+        ' ZALTANO_SERVIDOR (scheme, host and port), when set, takes the place of the service's host.
+        Dim servidor As String = If(Environment.GetEnvironmentVariable("ZALTANO_SERVIDOR"), "https://servicios.example")
         If prueba = True Then
-            Req = DirectCast(WebRequest.Create("https://servicios.example/swprocesosprueba/swProcesos.asmx"), HttpWebRequest)
+            Req = DirectCast(WebRequest.Create(servidor & "/swprocesosprueba/swProcesos.asmx"), HttpWebRequest)
         Else
-            Req = DirectCast(WebRequest.Create("https://servicios.example/swprocesos/swProcesos.asmx"), HttpWebRequest)
+            Req = DirectCast(WebRequest.Create(servidor & "/swprocesos/swProcesos.asmx"), HttpWebRequest)
         End If
 
         ' Headers.Add splits this single string at the colon into a header name and a value. The
