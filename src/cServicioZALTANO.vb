@@ -59,7 +59,8 @@ Public Class cServicioZALTANO
         ' From xml spec valid chars: 
         ' #x9 | #xA | #xD | [#x20-#xD7FF] | [#xE000-#xFFFD] | [#x10000-#x10FFFF] 
         ' any Unicode character, excluding the surrogate blocks, FFFE, and FFFF. 
-        Dim re As String = "[^\x09\x0A\x0D\x20-\xD7FF\xE000-\xFFFD\x10000-x10FFFF]"
+        ' In a .NET string, [#x10000-#x10FFFF] stands as surrogate pairs, hence \uD800-\uDFFF.
+        Dim re As String = "[^\x09\x0A\x0D\x20-\uD7FF\uE000-\uFFFD\uD800-\uDFFF]"
         ' Matching characters are deleted rather than replaced, so the result can be shorter than
         ' the input.
         Return System.Text.RegularExpressions.Regex.Replace(Text, re, "")

@@ -82,3 +82,12 @@ Public Class cServicioZALTANOTests
         End Try
     End Sub
 End Class
+
+Public Class CleanInvalidXmlCharsTests
+    <Fact>
+    Public Sub GuardaLoQueXmlPermiteYQuitaLoDemas()
+        ' ChrW(&H201C) is the opening quotation mark, which VB would read as the end of a string.
+        Dim validos As String = vbTab & "Año €ő" & ChrW(&H201C) & Char.ConvertFromUtf32(&H1F600)
+        Assert.Equal(validos, cServicioZALTANO.CleanInvalidXmlChars(ChrW(1) & validos & ChrW(&H10)))
+    End Sub
+End Class
