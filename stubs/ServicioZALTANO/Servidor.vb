@@ -76,9 +76,9 @@ Public Class Servidor
                 Return "OK"
             Case "GruposDisponibles"
                 If alumno Is Nothing Then Return NoEncontrado(p)
-                Return <grupos><%= From g In datos.<grupos>.<grupo>
-                                   Where g.@facultad = p("facultad") AndAlso Lugares(g) > 0 AndAlso Not inscripciones.Any(Function(i) i.@idGrupo = g.@idGrupo)
-                                   Select <grupo><idGrupo><%= g.@idGrupo %></idGrupo><cve_mat><%= g.@cve_mat %></cve_mat><lugares><%= Lugares(g) %></lugares></grupo> %></grupos>.ToString()
+                Return <grupos><%= From g In datos.<grupos>.<grupo> Let libres = Lugares(g)
+                                   Where g.@facultad = p("facultad") AndAlso libres > 0 AndAlso Not inscripciones.Any(Function(i) i.@idGrupo = g.@idGrupo)
+                                   Select <grupo><idGrupo><%= g.@idGrupo %></idGrupo><cve_mat><%= g.@cve_mat %></cve_mat><lugares><%= libres %></lugares></grupo> %></grupos>.ToString()
             Case "Kardex"
                 Return <Kardex><%= From r In datos.<kardex>.<registro>
                                    Where r.@facultad = p("facultad") AndAlso r.@cic_esc = p("ciclo") AndAlso (cveUnica Is Nothing OrElse r.@cve_unica = cveUnica)
