@@ -313,6 +313,7 @@ Public Class cServicioZALTANO
 
         Catch ex As Exception
             Dim e As String = ex.ToString
+            Throw
         End Try
 
         Using SOAPReqStream As Stream = soapRequest.GetRequestStream()
