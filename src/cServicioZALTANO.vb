@@ -16,7 +16,6 @@ Public Class cServicioZALTANO
     Public ServiceResult As String = "Not defined"
     Public ReadOnly Property GetServiceResult() As String
         Get
-            Dim something As Boolean = True
             Return ServiceResult
         End Get
     End Property
