@@ -311,7 +311,6 @@ Public Class cServicioZALTANO
 
 
         Catch ex As Exception
-            Dim e As String = ex.ToString
             Throw
         End Try
 
